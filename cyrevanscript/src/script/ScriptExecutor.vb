@@ -1,0 +1,143 @@
+Imports System.IO
+Imports System.Threading
+Imports cyrevan.core
+Imports cyrevan.script.common
+
+Namespace cyrevan.script
+    ''' <summary>
+    ''' Runs .uia scripts: each non-blank line is reported to the script logs, and each statement
+    ''' is resolved element by element through the resolvers that ResolverFactory composed.
+    ''' </summary>
+    Public Class ScriptExecutor
+        Private Shared s_instanceCount As Integer
+
+        ''' <summary>
+        ''' Runs the file on the calling thread and returns the last statement's Result, or a failed
+        ''' Result (Success False, Val the error text) for the statement that stopped the run.
+        ''' runInBackground is kept for the callers' form; every caller passes False.
+        ''' </summary>
+        Public Shared Function ExecuteScriptFile(file As String, runInBackground As Boolean) As Result
+            Return ExecuteScriptJsonFile(Nothing, file, runInBackground)
+        End Function
+
+        ''' <summary>As ExecuteScriptFile, with each member of json stored first as a variable.</summary>
+        Public Shared Function ExecuteScriptJsonFile(json As JsonObject, file As String, runInBackground As Boolean) As Result
+            Dim scope As New Scope()
+            scope.ScriptLogStoryboardFolder = Path.Combine(MeUtils.AppConfigDirectory(), "storyboard")
+            If json IsNot Nothing Then
+                For Each member In json.Members()
+                    scope.SetVariable(member.Key, member.Value)
+                Next
+            End If
+            Return Run(New common.Script(file), scope)
+        End Function
+
+        Private Shared Function Run(script As common.Script, scope As Scope) As Result
+            Dim logs As LogManager = LogManager.Instance
+            Dim instanceId As Integer = Interlocked.Increment(s_instanceCount)
+            Dim last As Result = EmptyType.Result()
+            Dim lineIndex As Integer = 0
+            logs.Aborted = False
+            Dim node As LinkedListNode(Of ScriptLine) = script.Lines.First
+            While node IsNot Nothing
+                Dim line As ScriptLine = node.Value
+                Dim fileLine As Integer = line.ScriptLineNumberInFile()
+                If logs.Aborted Then
+                    logs.Log(IScriptLog.LogLevels.Warn, instanceId, lineIndex, 0, fileLine, "aborted", (fileLine + 1) & " aborted")
+                    Return New Result("aborted", False)
+                End If
+                logs.CurrentScriptNode = node
+                logs.Log(IScriptLog.LogLevels.Progress, instanceId, lineIndex, 0, fileLine, "major", (fileLine + 1) & " " & line.ScriptLineText)
+                If line.IsStatement Then
+                    Dim r As Result
+                    Try
+                        r = ExecuteStatement(scope, New ElementContext(node), line.ScriptLineText)
+                    Catch ex As Exception
+                        r = New Result(ex.GetType().Name & ": " & ex.Message, False)
+                    End Try
+                    If Not r.Success Then
+                        logs.Log(IScriptLog.LogLevels.Error, instanceId, lineIndex, 0, fileLine, "statement", (fileLine + 1) & " " & line.ScriptLineText & ": " & r.ToString())
+                        Return r
+                    End If
+                    logs.Log(IScriptLog.LogLevels.Info, instanceId, lineIndex, 0, fileLine, "result", r.ToString())
+                    last = r
+                End If
+                lineIndex += 1
+                node = node.Next
+            End While
+            Return last
+        End Function
+
+        ''' <summary>Runs "[variable =] element.element(...)...", after replacing &lt;%name%&gt; by variables.</summary>
+        Private Shared Function ExecuteStatement(scope As Scope, context As ElementContext, text As String) As Result
+            text = ScriptUtils.ReplaceMetaVariables(scope, text, "<%", "%>")
+            Dim variable As String = Nothing
+            Dim eq As Integer = ScriptUtils.ScriptIndexOfOp(text, "="c, 0)
+            If eq > 0 AndAlso IsName(text.Substring(0, eq).Trim()) Then
+                variable = text.Substring(0, eq).Trim()
+                text = text.Substring(eq + 1)
+            End If
+
+            Dim factory As ResolverFactory = ResolverFactory.RunTimeInstance
+            Dim prev As ElementAccessor = Nothing
+            For Each element As String In ScriptUtils.ScriptSplit2(text, ".")
+                Dim accessor As ElementAccessor = ParseElement(element.Trim(), prev)
+                Dim variableValue As Result = If(prev Is Nothing AndAlso element.IndexOf("("c) = -1, scope.FindVariable(accessor.name), Nothing)
+                If variableValue IsNot Nothing Then
+                    accessor.result = variableValue
+                    accessor.resolved = True
+                Else
+                    Dim subject As String = If(prev Is Nothing, EmptyType.Id, prev.result.TypeId)
+                    Resolve(factory, scope, context, accessor, subject)
+                    If Not accessor.resolved Then
+                        Return New Result("no command resolves '" & element.Trim() & "' on a subject of type '" & subject & "'", False)
+                    End If
+                End If
+                prev = accessor
+            Next
+            If variable IsNot Nothing Then
+                scope.SetVariable(variable, prev.result)
+            End If
+            Return prev.result
+        End Function
+
+        ''' <summary>Tries the actions of each candidate resolver in turn until one resolves the element.</summary>
+        Private Shared Sub Resolve(factory As ResolverFactory, scope As Scope, context As ElementContext, accessor As ElementAccessor, subject As String)
+            For Each resolver As IElementResolver In factory.FindResolvers(accessor.name, subject)
+                For Each action As ElementResolverAction In resolver.Actions
+                    If action.CanHandle(resolver, scope, context, accessor) Then
+                        action.Execute(resolver, scope, context, accessor)
+                        If accessor.resolved AndAlso accessor.result IsNot Nothing Then
+                            accessor.method = resolver.TypeId
+                            Return
+                        End If
+                    End If
+                Next
+            Next
+            accessor.resolved = False
+        End Sub
+
+        ''' <summary>"Name" or "Name(argument, ...)": arguments are split at commas outside quotes and brackets.</summary>
+        Private Shared Function ParseElement(element As String, prev As ElementAccessor) As ElementAccessor
+            Dim params As New List(Of String)
+            Dim name As String = element
+            Dim open As Integer = ScriptUtils.ScriptIndexOfOp(element, "("c, 0)
+            If open <> -1 Then
+                name = element.Substring(0, open).Trim()
+                Dim close As Integer = ScriptUtils.ScriptLastIndexOfOp2(element, ")", open)
+                If close = -1 Then
+                    close = element.Length
+                End If
+                Dim args As String = element.Substring(open + 1, close - open - 1)
+                If args.Trim().Length > 0 Then
+                    params.AddRange(ScriptUtils.ScriptSplit2(args, ",").Select(Function(a) a.Trim()))
+                End If
+            End If
+            Return New ElementAccessor(name, params, prev)
+        End Function
+
+        Private Shared Function IsName(s As String) As Boolean
+            Return s.Length > 0 AndAlso (Char.IsLetter(s(0)) OrElse s(0) = "_"c) AndAlso s.All(Function(c) Char.IsLetterOrDigit(c) OrElse c = "_"c)
+        End Function
+    End Class
+End Namespace
