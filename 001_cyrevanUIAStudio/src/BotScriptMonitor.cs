@@ -188,7 +188,7 @@ namespace cyrevan.UIAStudio
                                     else if (directive.StartsWith(WPFResourceService.GetLocaleString(l, "directive.workflow.process")))
                                     {
                                         workflowType = "process";
-                                        // For process and loop, the name is the free text after
+                                        // For process, decision and loop, the name is the free text after
                                         // the token, trimmed.
                                         workflowName = directive.Substring(workflowDirective.Length).Trim();
                                     }
@@ -215,7 +215,7 @@ namespace cyrevan.UIAStudio
                                     else if (directive.StartsWith(WPFResourceService.GetLocaleString(l, "directive.workflow.decision")))
                                     {
                                         workflowType = "decision";
-                                        workflowName = string.Empty;
+                                        workflowName = directive.Substring(workflowDirective.Length).Trim();
                                     }
                                     else if (directive.StartsWith(WPFResourceService.GetLocaleString(l, "directive.workflow.loop")))
                                     {

@@ -402,10 +402,10 @@ namespace cyrevan.UIAStudio.Bot
                 else if (dbi.actionCommand.StartsWith("#HELP"))
                 {
                     btn.Click += new RoutedEventHandler(miHelp_Click);
-                    // For help buttons the Tag is replaced with the help text from the header.
-                    // miHelp_Click reads the Tag as a string, so the DashboardItem is not
-                    // reachable from this button.
-                    btn.Tag = msHelp;
+                    // For help buttons the Tag is the command with the button's help file
+                    // ("#HELP file"), else the help file from the header. miHelp_Click reads the
+                    // Tag as a string, so the DashboardItem is not reachable from this button.
+                    btn.Tag = dbi.actionCommand.StartsWith("#HELP ") ? dbi.actionCommand : msHelp;
                 }
                 else if (dbi.actionCommand.Equals("#ABORT"))
                 {
@@ -942,7 +942,7 @@ namespace cyrevan.UIAStudio.Bot
             doRunUIACommandScript(dbi.actionCommand,dbi.actionParameter);
         }
 
-        private void InitializeUIA()
+        internal static void InitializeUIA()
         {
             cyrevan.script.common.ResolverFactory.InitlizeUILocale();
             cyrevan.script.common.ResolverFactory.InitializeDesignTimeInstance();
@@ -2095,7 +2095,7 @@ namespace cyrevan.UIAStudio.Bot
             }
         }
         /// <summary>
-        /// If a main script sits next to the executable, Explorer is opened on that folder.
+        /// If a main script sits next to the executable, Explorer shows it selected in its folder.
         /// Otherwise the parent's "Scripts" folder is opened when it exists, even if the executable
         /// is not in "bin".
         /// </summary>
@@ -2114,7 +2114,7 @@ namespace cyrevan.UIAStudio.Bot
                 if (fileInfoArr != null && fileInfoArr.Length > 0)
                 {
                     string sScriptFile = fileInfoArr[0].FullName;
-                    System.Diagnostics.Process.Start("explorer", "/select,\"" + dirInfo.FullName + "\"");
+                    System.Diagnostics.Process.Start("explorer", "/select,\"" + sScriptFile + "\"");
                     return;
                 }
             }
@@ -2551,6 +2551,7 @@ namespace cyrevan.UIAStudio.Bot
         }
         private void miAbout_Click(object sender, RoutedEventArgs e)
         {
+            MessageBox.Show(this, this.Title + " " + RevisionClass.FullVersion, WPFResourceService.GetUIString("directive.about.description"));
         }
         private void miHelp_Click(object sender, RoutedEventArgs e)
         {

@@ -123,9 +123,9 @@ namespace cyrevan.UIAStudio.License
             String sComputerName = GetComputerName();
             if (!String.IsNullOrEmpty(sComputerName))
             {
-                if (!userdata.ContainsKey("comptuer"))
+                if (!userdata.ContainsKey("computer"))
                 {
-                    userdata.Add("comptuer", sComputerName);
+                    userdata.Add("computer", sComputerName);
                 }
             }
             String sHDID = GetHardDiskSerialNumber();

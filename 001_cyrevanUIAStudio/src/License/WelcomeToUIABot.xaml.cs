@@ -70,6 +70,7 @@ namespace cyrevan.UIAStudio.License
             if (string.IsNullOrEmpty(userDataFile))
             {
                 Application.Current.Shutdown();
+                return;
             }
 
             if (!File.Exists(userDataFile))

@@ -638,9 +638,9 @@ Namespace resolvers
         If accessor.Has1Params Then
           Dim board As BoardInfo = CType(accessor.prev.result.Obj, BoardInfo)
           ' The board is re-read first, so AllMovesStr reflects the application's current position
-          ' and not the state captured earlier in the chain.
+          ' and not the state captured earlier in the chain. A board with no stones gives "".
           board = GoUtils.RefreshGoBoard(board)
-          Dim movesStr As String = board.AllMovesStr
+          Dim movesStr As String = If(board.AllMovesStr, String.Empty)
           Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1))
           If Not String.IsNullOrEmpty(moves) Then moves = moves.Trim(","c)
           Try

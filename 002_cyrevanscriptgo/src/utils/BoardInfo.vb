@@ -286,6 +286,8 @@ Namespace utils
                         Dim bpi = normalMoves(I)
                         If bAppended Then
                             sb.Append(",")
+                        Else
+                            bAppended = True
                         End If
                         If bpi.State = BoardPointStateShapes.Black Then ' not condition
                             sb.Append(BlackMarker)
@@ -644,9 +646,8 @@ Namespace utils
             If String.IsNullOrEmpty(s) Then Return String.Empty
             s = Trim(s.ToUpper).Trim
             If IsValidMoveSTR(s) Then
-                ' A single move with no comma always yields an empty string here, even for n=1 and
-                ' c=1.
-                If s.Contains(",") Then
+                ' A single move with no comma is a list of one entry.
+                If s.Contains(",") OrElse (n = 1 AndAlso c = 1) Then
                     Dim ms = s.Split(",")
                     Dim iLen As Integer = ms.Length
                     ' The slice n..n+c-1 must fit in the list. An out-of-range request returns
@@ -792,13 +793,14 @@ Namespace utils
                                     Return False
                                 End If
                             Else
-                                If s0.Equals(bShouldBeBlack) Then
+                                If s0.Equals(BlackMarker) Then
                                     bShouldBeBlack = True
                                 Else
                                     Return False
                                 End If
                             End If
                         End If
+                        nCount += 1
                     End If
                 Next
             Else
@@ -1092,7 +1094,7 @@ Namespace utils
                         Next
                     End If
                     If ls.Count > 0 Then
-                        Dim sb As New Text.StringBuilder
+                        Dim sb As New System.Text.StringBuilder
                         Dim bAppended As Boolean = False
                         For Each step0 In ls
                             If bAppended Then

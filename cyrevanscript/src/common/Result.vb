@@ -2,8 +2,9 @@ Imports System.Globalization
 
 Namespace cyrevan.script.common
     ''' <summary>
-    ''' The value an element or a statement yields, tagged with the id of its result type. A
-    ''' Result made with Success False marks a failed statement.
+    ''' The value an element or a statement yields, tagged with the id of its result type. Success
+    ''' False marks a value that is no valid answer, such as the result of a run that a statement
+    ''' stopped.
     ''' </summary>
     Public Class Result
         Public TypeId As String

@@ -12,8 +12,8 @@ Namespace cyrevan.script
         Private Shared s_instanceCount As Integer
 
         ''' <summary>
-        ''' Runs the file on the calling thread and returns the last statement's Result, or a failed
-        ''' Result (Success False, Val the error text) for the statement that stopped the run.
+        ''' Runs the file on the calling thread and returns the last statement's Result, or, when a
+        ''' statement stops the run, a Result with Success False and the error text as Val.
         ''' runInBackground is kept for the callers' form; every caller passes False.
         ''' </summary>
         Public Shared Function ExecuteScriptFile(file As String, runInBackground As Boolean) As Result
@@ -49,15 +49,16 @@ Namespace cyrevan.script
                 logs.CurrentScriptNode = node
                 logs.Log(IScriptLog.LogLevels.Progress, instanceId, lineIndex, 0, fileLine, "major", (fileLine + 1) & " " & line.ScriptLineText)
                 If line.IsStatement Then
-                    Dim r As Result
+                    Dim r As Result = Nothing
+                    Dim failure As String = Nothing
                     Try
-                        r = ExecuteStatement(scope, New ElementContext(node), line.ScriptLineText)
+                        r = ExecuteStatement(scope, New ElementContext(node), line.ScriptLineText, failure)
                     Catch ex As Exception
-                        r = New Result(ex.GetType().Name & ": " & ex.Message, False)
+                        failure = ex.GetType().Name & ": " & ex.Message
                     End Try
-                    If Not r.Success Then
-                        logs.Log(IScriptLog.LogLevels.Error, instanceId, lineIndex, 0, fileLine, "statement", (fileLine + 1) & " " & line.ScriptLineText & ": " & r.ToString())
-                        Return r
+                    If failure IsNot Nothing Then
+                        logs.Log(IScriptLog.LogLevels.Error, instanceId, lineIndex, 0, fileLine, "statement", (fileLine + 1) & " " & line.ScriptLineText & ": " & failure)
+                        Return New Result(failure, False)
                     End If
                     logs.Log(IScriptLog.LogLevels.Info, instanceId, lineIndex, 0, fileLine, "result", r.ToString())
                     last = r
@@ -68,8 +69,11 @@ Namespace cyrevan.script
             Return last
         End Function
 
-        ''' <summary>Runs "[variable =] element.element(...)...", after replacing &lt;%name%&gt; by variables.</summary>
-        Private Shared Function ExecuteStatement(scope As Scope, context As ElementContext, text As String) As Result
+        ''' <summary>
+        ''' Runs "[variable =] element.element(...)...", after replacing &lt;%name%&gt; by variables.
+        ''' An element that nothing resolves sets failure and gives Nothing.
+        ''' </summary>
+        Private Shared Function ExecuteStatement(scope As Scope, context As ElementContext, text As String, ByRef failure As String) As Result
             text = ScriptUtils.ReplaceMetaVariables(scope, text, "<%", "%>")
             Dim variable As String = Nothing
             Dim eq As Integer = ScriptUtils.ScriptIndexOfOp(text, "="c, 0)
@@ -90,7 +94,8 @@ Namespace cyrevan.script
                     Dim subject As String = If(prev Is Nothing, EmptyType.Id, prev.result.TypeId)
                     Resolve(factory, scope, context, accessor, subject)
                     If Not accessor.resolved Then
-                        Return New Result("no command resolves '" & element.Trim() & "' on a subject of type '" & subject & "'", False)
+                        failure = "no command resolves '" & element.Trim() & "' on a subject of type '" & subject & "'"
+                        Return Nothing
                     End If
                 End If
                 prev = accessor
