@@ -14,9 +14,11 @@ Namespace cyrevan.script.common
         ''' <summary>The locale of the neutral string tables.</summary>
         Private Const NeutralLocale As String = "en-US"
 
-        Private Shared s_designTimeInstance As ResolverFactory
-        Private Shared s_runTimeInstance As ResolverFactory
-        Private Shared s_uiInstance As ResolverFactory
+        ''' <summary>
+        ''' The one composition that designer, run time and user interface share: every instance would
+        ''' compose the same exports of the same folder.
+        ''' </summary>
+        Private Shared s_instance As ResolverFactory
         Private Shared s_uiLocale As String
 
         Private ReadOnly m_resolvers As IList(Of IElementResolver)
@@ -114,20 +116,20 @@ Namespace cyrevan.script.common
         End Sub
 
         Public Shared Sub InitializeDesignTimeInstance()
-            If s_designTimeInstance Is Nothing Then
-                s_designTimeInstance = New ResolverFactory(UILocale)
-            End If
+            Compose()
         End Sub
 
         Public Shared Sub InitializeRunTimeInstance()
-            If s_runTimeInstance Is Nothing Then
-                s_runTimeInstance = New ResolverFactory(UILocale)
-            End If
+            Compose()
         End Sub
 
         Public Shared Sub InitializeUIInstance()
-            If s_uiInstance Is Nothing Then
-                s_uiInstance = New ResolverFactory(UILocale)
+            Compose()
+        End Sub
+
+        Private Shared Sub Compose()
+            If s_instance Is Nothing Then
+                s_instance = New ResolverFactory(UILocale)
             End If
         End Sub
 
@@ -143,16 +145,16 @@ Namespace cyrevan.script.common
         ''' <summary>The instance scripts are resolved with.</summary>
         Public Shared ReadOnly Property RunTimeInstance As ResolverFactory
             Get
-                InitializeRunTimeInstance()
-                Return s_runTimeInstance
+                Compose()
+                Return s_instance
             End Get
         End Property
 
         ''' <summary>The instance the user interface reads names and its locale from.</summary>
         Public Shared ReadOnly Property UIInstance As ResolverFactory
             Get
-                InitializeUIInstance()
-                Return s_uiInstance
+                Compose()
+                Return s_instance
             End Get
         End Property
 
