@@ -1,5 +1,8 @@
 Imports System.IO
+Imports System.Runtime.InteropServices
 Imports System.Threading
+Imports System.Windows.Interop
+Imports System.Windows.Threading
 Imports cyrevan.core
 Imports cyrevan.script.common
 
@@ -10,6 +13,18 @@ Namespace cyrevan.script
     ''' </summary>
     Public Class ScriptExecutor
         Private Shared s_instanceCount As Integer
+        Private Const WM_HOTKEY As Integer = &H312
+        Private Const MOD_ALT As Integer = &H1
+        Private Const MOD_CONTROL As Integer = &H2
+        Private Const ABORT_HOTKEY_ID As Integer = &H7B00
+
+        <DllImport("user32.dll")>
+        Private Shared Function RegisterHotKey(hWnd As IntPtr, id As Integer, fsModifiers As Integer, vk As Integer) As Boolean
+        End Function
+
+        <DllImport("user32.dll")>
+        Private Shared Function UnregisterHotKey(hWnd As IntPtr, id As Integer) As Boolean
+        End Function
 
         ''' <summary>
         ''' Runs the file on the calling thread and returns the last statement's Result, or, when a
@@ -35,13 +50,36 @@ Namespace cyrevan.script
         Private Shared Function Run(script As common.Script, scope As Scope) As Result
             Dim logs As LogManager = LogManager.Instance
             Dim instanceId As Integer = Interlocked.Increment(s_instanceCount)
+            logs.Aborted = False
+            ' On a thread with a WPF dispatcher (the Bot's window), Ctrl+Alt+Q is the run's abort key,
+            ' and the dispatcher's work above Background priority is done before each line.
+            Dim uiDispatcher As Dispatcher = Dispatcher.FromThread(Thread.CurrentThread)
+            Dim hotKey As Boolean = uiDispatcher IsNot Nothing AndAlso RegisterHotKey(IntPtr.Zero, ABORT_HOTKEY_ID, MOD_CONTROL Or MOD_ALT, System.Windows.Forms.Keys.Q)
+            If hotKey Then
+                AddHandler ComponentDispatcher.ThreadFilterMessage, AddressOf OnThreadFilterMessage
+            End If
+            Try
+                Return RunLines(script, scope, logs, instanceId, uiDispatcher)
+            Finally
+                If hotKey Then
+                    RemoveHandler ComponentDispatcher.ThreadFilterMessage, AddressOf OnThreadFilterMessage
+                    UnregisterHotKey(IntPtr.Zero, ABORT_HOTKEY_ID)
+                End If
+            End Try
+        End Function
+
+        Private Shared Function RunLines(script As common.Script, scope As Scope, logs As LogManager, instanceId As Integer, uiDispatcher As Dispatcher) As Result
             Dim last As Result = EmptyType.Result()
             Dim lineIndex As Integer = 0
-            logs.Aborted = False
             Dim node As LinkedListNode(Of ScriptLine) = script.Lines.First
             While node IsNot Nothing
                 Dim line As ScriptLine = node.Value
                 Dim fileLine As Integer = line.ScriptLineNumberInFile()
+                If uiDispatcher IsNot Nothing Then
+                    Dim frame As New DispatcherFrame()
+                    uiDispatcher.BeginInvoke(DispatcherPriority.Background, New DispatcherOperationCallback(AddressOf EndFrame), frame)
+                    Dispatcher.PushFrame(frame)
+                End If
                 If logs.Aborted Then
                     logs.Log(IScriptLog.LogLevels.Warn, instanceId, lineIndex, 0, fileLine, "aborted", (fileLine + 1) & " aborted")
                     Return New Result("aborted", False)
@@ -68,6 +106,19 @@ Namespace cyrevan.script
             End While
             Return last
         End Function
+
+        Private Shared Function EndFrame(frame As Object) As Object
+            CType(frame, DispatcherFrame).Continue = False
+            Return Nothing
+        End Function
+
+        ''' <summary>The WM_HOTKEY of the abort key, posted to the running thread, aborts the run.</summary>
+        Private Shared Sub OnThreadFilterMessage(ByRef msg As MSG, ByRef handled As Boolean)
+            If msg.message = WM_HOTKEY AndAlso msg.wParam.ToInt32() = ABORT_HOTKEY_ID Then
+                LogManager.Instance.Aborted = True
+                handled = True
+            End If
+        End Sub
 
         ''' <summary>
         ''' Runs "[variable =] element.element(...)...", after replacing &lt;%name%&gt; by variables.
