@@ -6,9 +6,8 @@ Imports System.Reflection
 
 Namespace cyrevan.script.common
     ''' <summary>
-    ''' The resolvers, result types and languages (IDSL) exported by the assemblies in the
-    ''' application's folder, composed with MEF; and the locales the application's string tables
-    ''' hold.
+    ''' The resolvers exported by the assemblies in the application's folder, composed with MEF;
+    ''' and the locales the application's string tables hold.
     ''' </summary>
     Public Class ResolverFactory
         ''' <summary>The locale of the neutral string tables.</summary>
@@ -22,8 +21,6 @@ Namespace cyrevan.script.common
         Private Shared s_uiLocale As String
 
         Private ReadOnly m_resolvers As IList(Of IElementResolver)
-        Private ReadOnly m_resultTypes As IList(Of IResultType)
-        Private ReadOnly m_dsls As IList(Of IDSL)
         Private ReadOnly m_localeId As String
 
         Private Sub New(localeId As String)
@@ -34,8 +31,6 @@ Namespace cyrevan.script.common
             Next
             Using container As New CompositionContainer(catalog)
                 m_resolvers = container.GetExportedValues(Of IElementResolver)().ToList()
-                m_resultTypes = container.GetExportedValues(Of IResultType)().ToList()
-                m_dsls = container.GetExportedValues(Of IDSL)().ToList()
             End Using
         End Sub
 
@@ -61,24 +56,6 @@ Namespace cyrevan.script.common
             Next
             Return found
         End Function
-
-        Public ReadOnly Property Resolvers As IList(Of IElementResolver)
-            Get
-                Return m_resolvers
-            End Get
-        End Property
-
-        Public ReadOnly Property ResultTypes As IList(Of IResultType)
-            Get
-                Return m_resultTypes
-            End Get
-        End Property
-
-        Public ReadOnly Property DSLs As IList(Of IDSL)
-            Get
-                Return m_dsls
-            End Get
-        End Property
 
         Public ReadOnly Property LocaleId As String
             Get

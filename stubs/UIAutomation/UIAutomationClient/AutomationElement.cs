@@ -13,13 +13,6 @@ namespace System.Windows.Automation
 
         public static AutomationElement RootElement { get { return new AutomationElement(null); } }
 
-        public static AutomationElement FromHandle(IntPtr hwnd)
-        {
-            GoBoardWindow window = GoBoardWindow.Desktop();
-            if (window.Hwnd != hwnd) throw new ElementNotAvailableException();
-            return new AutomationElement(window);
-        }
-
         public AutomationElementInformation Current
         {
             get
@@ -33,26 +26,10 @@ namespace System.Windows.Automation
         {
             Alive();
             var found = new System.Collections.Generic.List<AutomationElement>();
-            if ((scope & TreeScope.Element) != 0) found.Add(this);
-            if (_window == null && (scope & (TreeScope.Children | TreeScope.Descendants)) != 0)
+            if (_window == null && (scope & TreeScope.Children) != 0)
                 found.Add(new AutomationElement(GoBoardWindow.Desktop()));
             return new AutomationElementCollection(found.ToArray());
         }
-
-        public override bool Equals(object obj)
-        {
-            var other = obj as AutomationElement;
-            return (object)other != null && other._window == _window;
-        }
-
-        public override int GetHashCode() { return _window == null ? 0 : _window.GetHashCode(); }
-
-        public static bool operator ==(AutomationElement left, AutomationElement right)
-        {
-            return (object)left == null ? (object)right == null : left.Equals(right);
-        }
-
-        public static bool operator !=(AutomationElement left, AutomationElement right) { return !(left == right); }
 
         private void Alive()
         {

@@ -6,7 +6,5 @@ namespace System.Windows.Automation
     public class ElementNotAvailableException : SystemException
     {
         public ElementNotAvailableException() : base("The element is not available.") { }
-        public ElementNotAvailableException(string message) : base(message) { }
-        public ElementNotAvailableException(string message, Exception innerException) : base(message, innerException) { }
     }
 }

@@ -4,11 +4,6 @@ namespace System.Windows.Automation
     [Flags]
     public enum TreeScope
     {
-        Element = 0x1,
         Children = 0x2,
-        Descendants = 0x4,
-        Parent = 0x8,
-        Ancestors = 0x10,
-        Subtree = Element | Children | Descendants,
     }
 }
