@@ -33,12 +33,7 @@ Namespace utils
         ''' gone, GoBoardUnavailableException when no board shows in it.
         ''' </summary>
         Public Shared Function FindGoBoard_prototype(ByVal element As AutomationElement) As BoardInfo
-            Dim board As BoardInfo = NewBoard(element)
-            Dim picture As Picture = CaptureElement(board.ElementBoundingRectangle)
-            If Not Detect(board, picture, New Rectangle(0, 0, picture.Width, picture.Height)) Then
-                Throw New GoBoardUnavailableException()
-            End If
-            Return ReadBoard(board, picture)
+            Return FindGoBoard(element, Rectangle.Empty, Nothing)
         End Function
 
         ''' <summary>
