@@ -4,7 +4,7 @@ Imports System.Resources
 
 Namespace cyrevan.script.common
     ''' <summary>
-    ''' A type that results can have. Exported through MEF, so that ResolverFactory can list them.
+    ''' A type that results can have; the types are exported through MEF.
     ''' </summary>
     Public Interface IResultType
         ReadOnly Property TypeId As String
