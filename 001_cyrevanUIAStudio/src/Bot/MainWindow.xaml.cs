@@ -127,6 +127,7 @@ namespace cyrevan.UIAStudio.Bot
                 string[] locales = cyrevan.script.common.ResolverFactory.AvailableLocales();
                 string[] sScriptFileLinesOriginal = cyrevan.script.common.ScriptUtils.ScriptFileToLines(sFindScriptFullFilePath);
                 string[] sScriptFileLines = cyrevan.script.common.ScriptUtils.ScriptFileToLines(sFindScriptFullFilePath);
+                for (int iLine = 0; iLine < sScriptFileLines.Length; iLine++) sScriptFileLines[iLine] = sScriptFileLines[iLine].ToUpperInvariant();
                 // bFoundOK stops matching once one line is changed, so only one button line is
                 // hidden even if several locales' directives match.
                 bool bFoundOK = false;
@@ -402,10 +403,6 @@ namespace cyrevan.UIAStudio.Bot
                 else if (dbi.actionCommand.StartsWith("#HELP"))
                 {
                     btn.Click += new RoutedEventHandler(miHelp_Click);
-                    // For help buttons the Tag is the command with the button's help file
-                    // ("#HELP file"), else the help file from the header. miHelp_Click reads the
-                    // Tag as a string, so the DashboardItem is not reachable from this button.
-                    btn.Tag = dbi.actionCommand.StartsWith("#HELP ") ? dbi.actionCommand : msHelp;
                 }
                 else if (dbi.actionCommand.Equals("#ABORT"))
                 {
@@ -862,6 +859,7 @@ namespace cyrevan.UIAStudio.Bot
                 System.IO.FileInfo[] fileIconArr = fileInfo.Directory.GetFiles("*.ico");
                 if (fileIconArr.Length > 0)
                 {
+                    if (notifyIcon != null) notifyIcon.Dispose();
                     notifyIcon = new System.Windows.Forms.NotifyIcon();
                     notifyIcon.Icon = new System.Drawing.Icon(fileIconArr[0].FullName);
                     notifyIcon.DoubleClick += new EventHandler(NotifyIcon_DoubleClick);
@@ -2559,11 +2557,12 @@ namespace cyrevan.UIAStudio.Bot
             if (sender is Button)
             {
                 Button btn = (Button)sender;
-                if (btn.Tag != null)
+                if (btn.Tag is DashboardItem)
                 {
-                    sHelpParam = btn.Tag.ToString();
-                    // Only a Tag starting with "#HELP " has the prefix removed. Anything else in
-                    // the Tag is used as the file name as it stands.
+                    // A help button opens its own help file ("#HELP file"), else the help file
+                    // from the header.
+                    sHelpParam = ((DashboardItem)btn.Tag).actionCommand;
+                    if (!sHelpParam.StartsWith("#HELP ")) sHelpParam = msHelp;
                     if (sHelpParam.StartsWith("#HELP "))
                     {
                         sHelpParam = sHelpParam.Substring("#HELP".Length).Trim();

@@ -568,7 +568,7 @@ namespace cyrevan.UIAStudio.UIFlow
                     // The drag thumb template is read as an attached property from the root
                     // element of the content. Each kind of content can supply its own handle, and
                     // the default thumb template stays when none is set.
-                    UIElement element = VisualTreeHelper.GetChild(cp, 0) as UIElement;
+                    UIElement element = VisualTreeHelper.GetChildrenCount(cp) > 0 ? VisualTreeHelper.GetChild(cp, 0) as UIElement : null;
                     if (element != null)
                     {
                         DragThumb dragThumb = this.Template.FindName("PART_DragThumb", this) as DragThumb;

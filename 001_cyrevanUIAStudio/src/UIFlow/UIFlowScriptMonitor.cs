@@ -149,7 +149,8 @@ namespace cyrevan.UIAStudio.UIFlow
             // comparison.
             string mCurrentScriptFile = LogManager.Instance.CurrentScriptNode.Value.ParentScript.ScriptFullName.ToLowerInvariant();
             string mCurrentScriptLine = LogManager.Instance.CurrentScriptNode.Value.ScriptLineText;
-            
+            // Items that matched for any open flow file, so a later file's pass does not stop them.
+            HashSet<FlowItem> runningItems = new HashSet<FlowItem>();
 
             foreach (string ff in OpenUIFlowFiles)
             {
@@ -257,8 +258,10 @@ namespace cyrevan.UIAStudio.UIFlow
                                     {
                                         string reg = fitm.RefStartLine;
                                         // RefStartLine is used directly as the pattern. An invalid
-                                        // pattern throws an ArgumentException out of Progress.
-                                        if (Regex.IsMatch(mCurrentScriptLine, reg, RegexOptions.IgnoreCase))
+                                        // pattern matches no line.
+                                        bool regMatches = false;
+                                        try { regMatches = Regex.IsMatch(mCurrentScriptLine, reg, RegexOptions.IgnoreCase); } catch (ArgumentException) { }
+                                        if (regMatches)
                                         {
                                             RunFlowItemRunningAnimation(fitm);
 
@@ -273,8 +276,10 @@ namespace cyrevan.UIAStudio.UIFlow
 
 
                         // Each item ends up either animating or stopped, so only items that match
-                        // the current line animate after each progress entry.
-                        if (!flowItemShouldRun)
+                        // the current line animate after each progress entry. An item is stopped
+                        // in the last file's pass when no file's pass matched it.
+                        if (flowItemShouldRun) runningItems.Add(fitm);
+                        else if (ff == OpenUIFlowFiles[OpenUIFlowFiles.Count - 1] && !runningItems.Contains(fitm))
                         {
                             StopFlowItemRunningAnimation(fitm);
                         }
