@@ -170,6 +170,7 @@ Public Class GoPoint
     End If
   End Function
   Public Sub PlayMove(ByVal move As BoardPointStateShapes)
+    Me.State = move
     Dim qiGroups As List(Of QiGroup) = AdjacentQiGroups()
     ' An isolated stone gets its own group whose liberties are its existing neighbours: 2 in a
     ' corner, 3 on an edge, 4 inside.
@@ -218,6 +219,11 @@ Public Class GoPoint
         Next
         newAdjGroups.Add(mergedGroup)
         _board.QiGoups.Add(mergedGroup)
+      Else
+        ' A stone touching only opposing groups starts a group of its own.
+        Me.MyQiGroup = New QiGroup With {.State = move}
+        MyQiGroup.BoardPoints.Add(Me)
+        _board.QiGoups.Add(MyQiGroup)
       End If
       If diffGroups.Count > 0 Then
         For Each diffGroup As QiGroup In diffGroups

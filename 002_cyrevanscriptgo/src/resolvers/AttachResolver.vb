@@ -81,6 +81,7 @@ Namespace resolvers
 				Else
 					accessor.resolved = False
 				End If
+				dlg.Dispose()
 
 				Return accessor.result
 			End Function

@@ -106,6 +106,7 @@ Namespace resolvers
               Dim boardRect As Rectangle = board.BoardRectangle
               Dim image As Bitmap = BitmapUtils.BitmapFromBytes(boardRect.Width, boardRect.Height, board.BoardBWGRImageBytes)
               image.Save(filePath)
+              image.Dispose()
             End If
 
             ' The incoming board is passed on unchanged, so further board calls can chain after
@@ -145,6 +146,7 @@ Namespace resolvers
               End Select
               Dim image As Bitmap = BitmapUtils.BitmapFromBytes(boardRect.Width, boardRect.Height, bytes)
               image.Save(filePath)
+              image.Dispose()
             End If
             accessor.result = accessor.prev.result
             accessor.resolved = True
@@ -181,6 +183,7 @@ Namespace resolvers
               Dim boardRect As Rectangle = board.BoardRectangle
               Dim image As Bitmap = BitmapUtils.BitmapFromBytes(boardRect.Width, boardRect.Height, board.BoardBWGRImageBytes)
               image.Save(filePath)
+              image.Dispose()
             End If
 
             accessor.result = accessor.prev.result
@@ -210,6 +213,7 @@ Namespace resolvers
               End Select
               Dim image As Bitmap = BitmapUtils.BitmapFromBytes(boardRect.Width, boardRect.Height, bytes)
               image.Save(filePath)
+              image.Dispose()
             End If
             accessor.result = accessor.prev.result
             accessor.resolved = True
@@ -293,8 +297,9 @@ Namespace resolvers
             Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param2))
             Dim moveNo As Integer = 0
             Dim movesCount = BoardInfo.GetMovesCount(moves)
-            ' Text that is not numeric leaves moveNo at 0, which the range check below rejects.
-            If IsNumeric(moveNoStr) Then moveNo = Integer.Parse(moveNoStr)
+            ' Text that is not a whole number leaves moveNo at 0, which the range check below
+            ' rejects.
+            Integer.TryParse(moveNoStr, moveNo)
             ' moveNo runs from 1 to the count of moves in the list. An out-of-range number or an
             ' invalid list leaves the element unresolved.
             If moveNo > 0 AndAlso moveNo <= movesCount AndAlso BoardInfo.IsValidMoveSTR(moves) Then
@@ -404,7 +409,7 @@ Namespace resolvers
           Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param2))
           Dim moveNo As Integer = 0
           Dim movesCount = BoardInfo.GetMovesCount(moves)
-          If IsNumeric(moveNoStr) Then moveNo = Integer.Parse(moveNoStr)
+          Integer.TryParse(moveNoStr, moveNo)
           ' Same 1-based range rule as GetMoveByNo. Out of range, nothing is marked and the
           ' element stays unresolved.
           If moveNo > 0 AndAlso moveNo <= movesCount AndAlso BoardInfo.IsValidMoveSTR(moves) Then
@@ -457,7 +462,7 @@ Namespace resolvers
           Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param2))
           Dim moveNo As Integer = 0
           Dim movesCount = BoardInfo.GetMovesCount(moves)
-          If IsNumeric(moveNoStr) Then moveNo = Integer.Parse(moveNoStr)
+          Integer.TryParse(moveNoStr, moveNo)
           If moveNo > 0 AndAlso moveNo <= movesCount AndAlso BoardInfo.IsValidMoveSTR(moves) Then
             moves = BoardInfo.GetMoves(moves, moveNo, 1)
             Try

@@ -91,10 +91,10 @@ Namespace resolvers
                     Dim count As Integer = 0
                     Dim movesCount As Integer = BoardInfo.GetMovesCount(moves)
 
-                    ' A non-numeric count stays 0, which fails the range check below, so nothing
-                    ' is played.
+                    ' A count that is not a whole number stays 0, which fails the range check below,
+                    ' so nothing is played.
                     If IsNumeric(countStr) Then
-                        count = Integer.Parse(countStr)
+                        Integer.TryParse(countStr, count)
                     End If
 
                     ' The count must be in 1..movesCount, e.g. 1 to 5 for a five-move list.
@@ -168,7 +168,7 @@ Namespace resolvers
                     Dim movesCount As Integer = BoardInfo.GetMovesCount(moves)
 
                     If IsNumeric(countStr) Then
-                        count = Integer.Parse(countStr)
+                        Integer.TryParse(countStr, count)
                     End If
 
                     ' The count must be in 1..movesCount, and the full list must be valid before

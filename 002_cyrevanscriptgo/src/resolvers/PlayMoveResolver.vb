@@ -111,10 +111,10 @@ Namespace resolvers
                     Dim pos As Integer = 0
                     ' Counted before validation, so an invalid string also gets a count here.
                     Dim moveCount As Integer = BoardInfo.GetMovesCount(strMoves)
-                    ' A non-numeric position leaves pos at 0. The range check below then fails,
+                    ' A position that is not a whole number leaves pos at 0. The range check below then fails,
                     ' and the call stays unresolved.
                     If IsNumeric(param2) Then
-                        pos = Integer.Parse(param2)
+                        Integer.TryParse(param2, pos)
                     End If
                     ' The position is 1-based and must lie within 1 to moveCount. For a three-move
                     ' string, only 1, 2 or 3 play anything.
@@ -193,7 +193,7 @@ Namespace resolvers
                     Dim pos As Integer = 0
                     Dim moveCount As Integer = BoardInfo.GetMovesCount(strMoves)
                     If IsNumeric(param2) Then
-                        pos = Integer.Parse(param2)
+                        Integer.TryParse(param2, pos)
                     End If
                     ' The position is 1-based; out-of-range or non-numeric values play nothing and
                     ' leave the call unresolved.

@@ -125,13 +125,13 @@ Namespace resolvers
                 'Message = "The specified path, file name, or both are too long. The fully qualified file name must be less than 260 characters, and the directory name must be less than 248 characters."
                 If filePath.Length > 259 Then
                     ' Example: a 270-character path with an 80-character base name cuts the base
-                    ' by 10 to 70, then by 10 more to 60 because it is still over 50.
+                    ' by 11 to 69, then by 10 more to 59 because it is still over 50.
                     Dim fn As String = Path.GetFileName(filePath)
                     Dim fn0 As String = Path.GetFileNameWithoutExtension(filePath)
                     Dim fn0x As String = Path.GetExtension(filePath)
                     Dim fd As String = filePath.Substring(0, filePath.Length - fn.Length - 1)
                     'truncate fn0
-                    fn0 = fn0.Substring(0, fn0.Length - (filePath.Length - 260))
+                    fn0 = fn0.Substring(0, Math.Max(0, fn0.Length - (filePath.Length - 259)))
                     If fn0.Length > 50 Then
                         fn0 = fn0.Substring(0, fn0.Length - 10)
                     End If
@@ -181,11 +181,12 @@ Namespace resolvers
                         Dim sr As New StoryboardItem()
                         sr.LineNumber = context.ScriptNode.Value.ScriptLineNumberInFile()
                         sr.Type = "picture"
-                        sr.Url = fileName
+                        sr.Url = Path.GetFileName(filePath)
                         StoryboardUtils.SaveScriptLineStoryboardItem(sr, folder)
                     End If
                 End If
             End If
+            If bmp IsNot Nothing Then bmp.Dispose()
 
 
             If (accessor.prev IsNot Nothing) Then

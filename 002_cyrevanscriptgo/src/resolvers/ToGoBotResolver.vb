@@ -132,10 +132,14 @@ Namespace resolvers
                                 End Try
                                 If Not rooted Then
                                     ' A relative name is joined to the script folder only when
-                                    ' that file exists; otherwise it is passed on as given.
-                                    If System.IO.File.Exists(System.IO.Path.Combine(context.ScriptFolder, param2)) Then
-                                        param2 = System.IO.Path.Combine(context.ScriptFolder, param2)
-                                    End If
+                                    ' that file exists; otherwise, or when no folder or an invalid
+                                    ' name makes the join throw, it is passed on as given.
+                                    Try
+                                        If System.IO.File.Exists(System.IO.Path.Combine(context.ScriptFolder, param2)) Then
+                                            param2 = System.IO.Path.Combine(context.ScriptFolder, param2)
+                                        End If
+                                    Catch ex As ArgumentException
+                                    End Try
                                 End If
                             End If
                             ' rect is Rectangle.Empty unless the first argument parsed as a

@@ -176,10 +176,9 @@ Namespace resolvers
                 If Not accessor.IsFirst AndAlso accessor.prev.result.TypeId = "go.bot" Then
                     If accessor.hasParam1 Then
                         Dim param1 = ScriptUtils.UndoubleQuotes(accessor.param1)
-                        ' Non-numeric text is filtered out before Integer.Parse and leaves the
-                        ' accessor unresolved.
-                        If IsNumeric(param1) Then
-                            Dim laststep As Integer = Integer.Parse(param1)
+                        ' Text that is not a whole number leaves the accessor unresolved.
+                        Dim laststep As Integer
+                        If Integer.TryParse(param1, laststep) Then
                             Dim goboard As BoardInfo = DirectCast(accessor.prev.result.Obj, BoardInfo)
                             ' The accessor is resolved only when SetLastStepNumber reports
                             ' success, but the board result is passed on below either way.
@@ -262,7 +261,8 @@ Namespace resolvers
                     ' VB Trim strips spaces first, then String.Trim strips any remaining
                     ' whitespace such as tabs.
                     stepNumber = Trim(stepNumber).Trim
-                    If Not String.IsNullOrEmpty(stepNumber) AndAlso IsNumeric(stepNumber) Then
+                    Dim iStepNumber As Integer
+                    If Not String.IsNullOrEmpty(stepNumber) AndAlso Integer.TryParse(stepNumber, iStepNumber) Then
                         Dim currGoBoard As BoardInfo = DirectCast(accessor.prev.result.Obj, BoardInfo)
                         ' If the client element or the board is unavailable, the accessor stays
                         ' unresolved with its prior result.
@@ -270,7 +270,7 @@ Namespace resolvers
                             currGoBoard = GoUtils.RefreshGoBoard(currGoBoard)
                             ' The moves are read through BoardInfo's default indexed property,
                             ' keyed by step number, from the refreshed board.
-                            Dim newmoves As String = currGoBoard(Integer.Parse(stepNumber))
+                            Dim newmoves As String = currGoBoard(iStepNumber)
                             accessor.result = StringType.Result(newmoves)
                             accessor.resolved = True
                         Catch ex As ElementNotAvailableException

@@ -1089,7 +1089,7 @@ Namespace utils
                         End If
                     ElseIf Me.NormalStepsStartNumber > 0 Then
                         Debug.Assert(iStepNumber >= Me.NormalStepsStartNumber + 1)
-                        For I As Integer = Me.NormalStepsStartNumber - iStepNumber + 1 To Me.NormalSteps.Count - 1
+                        For I As Integer = iStepNumber - Me.NormalStepsStartNumber - 1 To Me.NormalSteps.Count - 1
                             ls.Add(Me.NormalSteps(I))
                         Next
                     End If

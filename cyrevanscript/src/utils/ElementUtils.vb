@@ -18,10 +18,12 @@ Namespace cyrevan.utils
         End Function
 
         ''' <summary>
-        ''' fileName with a time stamp put before its extension ("board_20240101_120000_000.png"),
-        ''' and a counter after it if a file of that name is already in the folder.
+        ''' fileName as it is when the folder holds no file of that name, else with a time stamp put
+        ''' before its extension ("board_20240101_120000_000.png"), and a counter after it if that
+        ''' name is taken too.
         ''' </summary>
         Public Shared Function EnsureUniqueFileName(fileName As String, folder As String) As String
+            If Not File.Exists(Path.Combine(If(folder, String.Empty), fileName)) Then Return fileName
             Dim stem As String = Path.GetFileNameWithoutExtension(fileName) & "_" & DateTime.Now.ToString("yyyyMMdd_HHmmss_fff")
             Dim ext As String = Path.GetExtension(fileName)
             Dim unique As String = stem & ext

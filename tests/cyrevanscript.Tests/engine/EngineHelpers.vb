@@ -14,8 +14,8 @@ Public Class ScriptRun
     ''' <summary>Called on every progress entry, before the line runs.</summary>
     Public OnProgress As Action(Of String)
 
-    Public Shared Function Run(text As String, Optional json As String = Nothing, Optional onProgress As Action(Of String) = Nothing) As ScriptRun
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".uia")
+    Public Shared Function Run(text As String, Optional json As String = Nothing, Optional onProgress As Action(Of String) = Nothing, Optional name As String = Nothing) As ScriptRun
+        Dim file As String = Path.Combine(Path.GetTempPath(), If(name, Guid.NewGuid().ToString("N")) & ".uia")
         IO.File.WriteAllText(file, text)
         Dim log As New ScriptRun() With {.OnProgress = onProgress}
         LogManager.Instance.AddScriptLog(log)
