@@ -93,9 +93,7 @@ Namespace resolvers
 
                     ' A count that is not a whole number stays 0, which fails the range check below,
                     ' so nothing is played.
-                    If IsNumeric(countStr) Then
-                        Integer.TryParse(countStr, count)
-                    End If
+                    Integer.TryParse(countStr, count)
 
                     ' The count must be in 1..movesCount, e.g. 1 to 5 for a five-move list.
                     ' Outside that range the accessor is left unresolved.
@@ -167,9 +165,7 @@ Namespace resolvers
                     Dim count As Integer = 0
                     Dim movesCount As Integer = BoardInfo.GetMovesCount(moves)
 
-                    If IsNumeric(countStr) Then
-                        Integer.TryParse(countStr, count)
-                    End If
+                    Integer.TryParse(countStr, count)
 
                     ' The count must be in 1..movesCount, and the full list must be valid before
                     ' it is cut.

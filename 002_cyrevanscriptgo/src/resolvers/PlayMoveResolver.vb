@@ -111,11 +111,9 @@ Namespace resolvers
                     Dim pos As Integer = 0
                     ' Counted before validation, so an invalid string also gets a count here.
                     Dim moveCount As Integer = BoardInfo.GetMovesCount(strMoves)
-                    ' A position that is not a whole number leaves pos at 0. The range check below then fails,
-                    ' and the call stays unresolved.
-                    If IsNumeric(param2) Then
-                        Integer.TryParse(param2, pos)
-                    End If
+                    ' A position that is not a whole number leaves pos at 0. The range check below
+                    ' then fails, and the call stays unresolved.
+                    Integer.TryParse(param2, pos)
                     ' The position is 1-based and must lie within 1 to moveCount. For a three-move
                     ' string, only 1, 2 or 3 play anything.
                     If pos > 0 AndAlso pos <= moveCount Then
@@ -192,9 +190,7 @@ Namespace resolvers
                     Dim param2 As String = UndoubleQuotes(accessor.param2)
                     Dim pos As Integer = 0
                     Dim moveCount As Integer = BoardInfo.GetMovesCount(strMoves)
-                    If IsNumeric(param2) Then
-                        Integer.TryParse(param2, pos)
-                    End If
+                    Integer.TryParse(param2, pos)
                     ' The position is 1-based; out-of-range or non-numeric values play nothing and
                     ' leave the call unresolved.
                     If pos > 0 AndAlso pos <= moveCount Then
