@@ -555,14 +555,14 @@ Namespace resolvers
             ' Input order is kept and duplicates are not merged. "D4,q16,D4,C3" against "c3" gives
             ' "D4,Q16,D4". Each move is checked against the whole reference list.
             For Each moveA As String In movesA
-              Dim xstr As Boolean = False
+              Dim found As Boolean = False
               For Each movereff As String In movesRefA
                 If moveA = movereff Then
-                  xstr = True
+                  found = True
                   Exit For
                 End If
               Next
-              If Not xstr Then
+              If Not found Then
                 sb.Append(moveA).Append(",")
               End If
             Next

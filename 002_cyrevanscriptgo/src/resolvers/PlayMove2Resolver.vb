@@ -87,20 +87,20 @@ Namespace resolvers
                     If Not String.IsNullOrEmpty(moves) Then
                         moves = moves.Trim(","c)
                     End If
-                    Dim countStr As String = ScriptUtils.UndoubleQuotes(accessor.param2)
-                    Dim count As Integer = 0
+                    Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(accessor.param2)
+                    Dim moveNo As Integer = 0
                     Dim movesCount As Integer = BoardInfo.GetMovesCount(moves)
 
-                    ' A count that is not a whole number stays 0, which fails the range check below,
-                    ' so nothing is played.
-                    Integer.TryParse(countStr, count)
+                    ' A move number that is not a whole number stays 0, which fails the range check
+                    ' below, so nothing is played.
+                    Integer.TryParse(moveNoStr, moveNo)
 
-                    ' The count must be in 1..movesCount, e.g. 1 to 5 for a five-move list.
+                    ' The move number must be in 1..movesCount, e.g. 1 to 5 for a five-move list.
                     ' Outside that range the accessor is left unresolved.
-                    If count > 0 AndAlso count <= movesCount AndAlso BoardInfo.IsValidMoveSTR(moves) Then
-                        ' Only the part of the list that GetMoves selects for this count and start
-                        ' 1 is played.
-                        moves = BoardInfo.GetMoves(moves, count, 1)
+                    If moveNo > 0 AndAlso moveNo <= movesCount AndAlso BoardInfo.IsValidMoveSTR(moves) Then
+                        ' Only the move at this number, the one entry that GetMoves selects from it,
+                        ' is played.
+                        moves = BoardInfo.GetMoves(moves, moveNo, 1)
 
                         Try
                             If (BoardInfo.IsValidMoveSTR(moves)) Then
@@ -161,16 +161,16 @@ Namespace resolvers
                     If Not String.IsNullOrEmpty(moves) Then
                         moves = moves.Trim(","c)
                     End If
-                    Dim countStr As String = ScriptUtils.UndoubleQuotes(accessor.param2)
-                    Dim count As Integer = 0
+                    Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(accessor.param2)
+                    Dim moveNo As Integer = 0
                     Dim movesCount As Integer = BoardInfo.GetMovesCount(moves)
 
-                    Integer.TryParse(countStr, count)
+                    Integer.TryParse(moveNoStr, moveNo)
 
-                    ' The count must be in 1..movesCount, and the full list must be valid before
-                    ' it is cut.
-                    If count > 0 AndAlso count <= movesCount AndAlso BoardInfo.IsValidMoveSTR(moves) Then
-                        moves = BoardInfo.GetMoves(moves, count, 1)
+                    ' The move number must be in 1..movesCount, and the full list must be valid
+                    ' before it is cut.
+                    If moveNo > 0 AndAlso moveNo <= movesCount AndAlso BoardInfo.IsValidMoveSTR(moves) Then
+                        moves = BoardInfo.GetMoves(moves, moveNo, 1)
 
                         Try
                             If (BoardInfo.IsValidMoveSTR(moves)) Then

@@ -149,12 +149,12 @@ Namespace resolvers
                             End Try
                             If (Not isRooted) Then
                                 ' relative path
-                                Dim storyBoardFolder As String = context.ScriptNode.Value.ParentScript().ScriptFolder()
+                                Dim scriptFolder As String = context.ScriptNode.Value.ParentScript().ScriptFolder()
                                 ' Relative paths are resolved against the script's folder. If the
                                 ' script has no folder, the path stays relative to the process's
                                 ' current directory.
-                                If Not String.IsNullOrEmpty(storyBoardFolder) Then
-                                    s = Path.Combine(storyBoardFolder, s)
+                                If Not String.IsNullOrEmpty(scriptFolder) Then
+                                    s = Path.Combine(scriptFolder, s)
                                 End If
                             End If
                             Dim fa As FileInfo = New FileInfo(s)

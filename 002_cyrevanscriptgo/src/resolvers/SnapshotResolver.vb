@@ -150,12 +150,12 @@ Namespace resolvers
             ElseIf accessor.Has2Params Then
                 ' param2 is a comma-separated move list; the i-th move is labelled i+1, e.g.
                 ' "a,b,c" gets labels 1, 2 and 3.
-                Dim lineStr As String = Trim(ScriptUtils.UndoubleQuotes(accessor.param2)).Trim()
-                If Not String.IsNullOrEmpty(lineStr) Then
-                    Dim lines As String() = lineStr.Split(","c)
-                    If lines.Length > 0 Then
-                        For i As Integer = 0 To lines.Length - 1 Step 1
-                            Dim move As String = lines(i)
+                Dim movesStr As String = Trim(ScriptUtils.UndoubleQuotes(accessor.param2)).Trim()
+                If Not String.IsNullOrEmpty(movesStr) Then
+                    Dim moves As String() = movesStr.Split(","c)
+                    If moves.Length > 0 Then
+                        For i As Integer = 0 To moves.Length - 1 Step 1
+                            Dim move As String = moves(i)
                             ' Moves starting with BlackMarker are drawn with the flag False; all
                             ' others are drawn with True.
                             If move.StartsWith(BoardInfo.BlackMarker) Then

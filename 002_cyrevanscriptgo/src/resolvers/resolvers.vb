@@ -605,17 +605,17 @@ Namespace resolvers
 
             Public Overrides Function Execute(resolver As IElementResolver, scope As Scope, context As ElementContext, accessor As ElementAccessor) As Object
                 Dim goboard As BoardInfo = DirectCast(accessor.prev.result.Obj, BoardInfo)
-                Dim blackmoves = ScriptUtils.UndoubleQuotes(accessor.param1)
-                If Not String.IsNullOrEmpty(blackmoves) Then
+                Dim whitemoves = ScriptUtils.UndoubleQuotes(accessor.param1)
+                If Not String.IsNullOrEmpty(whitemoves) Then
                     ' Commas at either end are dropped, so "AA,BB," is played as "AA,BB". The
                     ' empty check keeps Trim from running on a Nothing string.
-                    blackmoves = blackmoves.Trim(","c)
+                    whitemoves = whitemoves.Trim(","c)
                 End If
                 Try
                     ' An invalid string plays nothing but still resolves with the board, so
                     ' resolution alone does not show whether moves were played.
-                    If BoardInfo.IsValidMoveSTR(blackmoves) Then
-                        GoUtils.PlayWhiteMoves(goboard, blackmoves)
+                    If BoardInfo.IsValidMoveSTR(whitemoves) Then
+                        GoUtils.PlayWhiteMoves(goboard, whitemoves)
                     End If
                     accessor.result = accessor.prev.result
                     accessor.resolved = True

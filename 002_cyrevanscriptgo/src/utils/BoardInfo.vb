@@ -228,13 +228,13 @@ Namespace utils
                 ' re-calculate the move list
                 ' add current move and all black
                 ' black stones go first
-                Dim bHasMoreBlack As Boolean = True
+                Dim bHasMoreStones As Boolean = True
                 Dim bBlack As Boolean = True
                 ' Each pass takes the first stone of the expected colour in board index order,
                 ' then flips the colour. The loop stops as soon as the expected colour has no
                 ' stones left.
-                Do While bHasMoreBlack
-                    bHasMoreBlack = False
+                Do While bHasMoreStones
+                    bHasMoreStones = False
                     If bBlack Then
                         For Each bpi In normalMoves
                             If bpi.State = BoardPointStateShapes.Black Then
@@ -243,7 +243,7 @@ Namespace utils
                                 ' list while enumerating it would make the next step of the For
                                 ' Each throw.
                                 normalMoves.Remove(bpi)
-                                bHasMoreBlack = True
+                                bHasMoreStones = True
                                 bBlack = False
                                 Exit For
                             End If
@@ -253,7 +253,7 @@ Namespace utils
                             If bpi.State = BoardPointStateShapes.White Then
                                 ls.Add(bpi)
                                 normalMoves.Remove(bpi)
-                                bHasMoreBlack = True
+                                bHasMoreStones = True
                                 bBlack = True
                                 Exit For
                             End If
@@ -343,10 +343,10 @@ Namespace utils
                         Dim ls As New List(Of BoardPointInfo)
                         ' re-calculate the move list
                         ' black stones go first
-                        Dim bHasMoreBlack As Boolean = True
+                        Dim bHasMoreStones As Boolean = True
                         Dim bBlack As Boolean = True
-                        Do While bHasMoreBlack
-                            bHasMoreBlack = False
+                        Do While bHasMoreStones
+                            bHasMoreStones = False
                             If bBlack Then
                                 For Each bpi In bpiList
                                     If bpi.State = BoardPointStateShapes.Black Then
@@ -354,7 +354,7 @@ Namespace utils
                                         ' Exit For right after Remove keeps the For Each from
                                         ' continuing over a changed list.
                                         bpiList.Remove(bpi)
-                                        bHasMoreBlack = True
+                                        bHasMoreStones = True
                                         bBlack = False
                                         Exit For
                                     End If
@@ -364,7 +364,7 @@ Namespace utils
                                     If bpi.State = BoardPointStateShapes.White Then
                                         ls.Add(bpi)
                                         bpiList.Remove(bpi)
-                                        bHasMoreBlack = True
+                                        bHasMoreStones = True
                                         bBlack = True
                                         Exit For
                                     End If
