@@ -75,8 +75,7 @@ Namespace resolvers
 				' leaves the accessor unresolved.
 				If dlg.DialogResult = Windows.Forms.DialogResult.OK AndAlso dlg.Bot IsNot Nothing Then
 					' The result wraps the configured bot, not the board subject passed in.
-					Dim b As Result = GoBotType.Result(dlg.Bot)
-					accessor.result = b
+					accessor.result = GoBotType.Result(dlg.Bot)
 					accessor.resolved = True
 				Else
 					accessor.resolved = False

@@ -97,7 +97,7 @@ Namespace resolvers
         ' unresolved.
         If Not accessor.IsFirst Then
           If accessor.Has1Params Then
-            Dim filePath As String = ScriptUtils.UndoubleQuotes(CType(accessor.param1, String))
+            Dim filePath As String = ScriptUtils.UndoubleQuotes(accessor.param1)
             Dim board As BoardInfo = CType(accessor.prev.result.Obj, BoardInfo)
 
             ' Without image bytes nothing is written, yet the element is still resolved and passes
@@ -114,8 +114,8 @@ Namespace resolvers
             accessor.result = accessor.prev.result
             accessor.resolved = True
           ElseIf accessor.Has2Params Then
-            Dim markMode As String = ScriptUtils.UndoubleQuotes(CType(accessor.param1, String))
-            Dim filePath As String = ScriptUtils.UndoubleQuotes(CType(accessor.param2, String))
+            Dim markMode As String = ScriptUtils.UndoubleQuotes(accessor.param1)
+            Dim filePath As String = ScriptUtils.UndoubleQuotes(accessor.param2)
             Dim board As BoardInfo = accessor.prev.result.Obj
 
             If board.BoardBWGRImageBytes IsNot Nothing Then
@@ -176,7 +176,7 @@ Namespace resolvers
                 ByVal accessor As ElementAccessor) As Object
         If Not accessor.IsFirst Then
           If accessor.Has1Params Then
-            Dim filePath As String = ScriptUtils.UndoubleQuotes(CType(accessor.param1, String))
+            Dim filePath As String = ScriptUtils.UndoubleQuotes(accessor.param1)
             Dim board As BoardInfo = CType(accessor.prev.result.Obj, BoardInfo)
 
             If board.BoardBWGRImageBytes IsNot Nothing Then
@@ -189,8 +189,8 @@ Namespace resolvers
             accessor.result = accessor.prev.result
             accessor.resolved = True
           ElseIf accessor.Has2Params Then
-            Dim markMode As String = ScriptUtils.UndoubleQuotes(CType(accessor.param1, String))
-            Dim filePath As String = ScriptUtils.UndoubleQuotes(CType(accessor.param2, String))
+            Dim markMode As String = ScriptUtils.UndoubleQuotes(accessor.param1)
+            Dim filePath As String = ScriptUtils.UndoubleQuotes(accessor.param2)
             Dim board As BoardInfo = accessor.prev.result.Obj
 
             If board.BoardBWGRImageBytes IsNot Nothing Then
@@ -289,12 +289,12 @@ Namespace resolvers
       Public Overrides Function Execute(ByVal resolver As IElementResolver, ByVal scope As Scope, ByVal context As ElementContext, _
                 ByVal accessor As ElementAccessor) As Object
         ' The previous element must be the "go" method itself. Otherwise nothing is resolved.
-        If Not accessor.IsFirst AndAlso accessor.prev.method = "go" Then
+        If Not accessor.IsFirst AndAlso accessor.prev.method = GoResolver.Id Then
           If accessor.Has2Params Then
-            Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1))
+            Dim moves As String = ScriptUtils.UndoubleQuotes(accessor.param1)
             ' Leading and trailing commas are stripped. Commas between moves are kept.
             If Not String.IsNullOrEmpty(moves) Then moves = moves.Trim(","c)
-            Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param2))
+            Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(accessor.param2)
             Dim moveNo As Integer = 0
             Dim movesCount = BoardInfo.GetMovesCount(moves)
             ' Text that is not a whole number leaves moveNo at 0, which the range check below
@@ -390,7 +390,7 @@ Namespace resolvers
           ' The previous element's result must hold a BoardInfo. There is no IsFirst check here.
           Dim board As BoardInfo = accessor.prev.result.Obj
 
-          Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1))
+          Dim moves As String = ScriptUtils.UndoubleQuotes(accessor.param1)
           If Not String.IsNullOrEmpty(moves) Then moves = moves.Trim(","c)
           Try
             ' An invalid move string marks nothing but still counts as resolved.
@@ -404,9 +404,9 @@ Namespace resolvers
 
           Dim board As BoardInfo = accessor.prev.result.Obj
 
-          Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1))
+          Dim moves As String = ScriptUtils.UndoubleQuotes(accessor.param1)
           If Not String.IsNullOrEmpty(moves) Then moves = moves.Trim(","c)
-          Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param2))
+          Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(accessor.param2)
           Dim moveNo As Integer = 0
           Dim movesCount = BoardInfo.GetMovesCount(moves)
           Integer.TryParse(moveNoStr, moveNo)
@@ -445,7 +445,7 @@ Namespace resolvers
         If accessor.Has1Params Then
           Dim board As BoardInfo = accessor.prev.result.Obj
 
-          Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1))
+          Dim moves As String = ScriptUtils.UndoubleQuotes(accessor.param1)
           If Not String.IsNullOrEmpty(moves) Then moves = moves.Trim(","c)
           Try
             If BoardInfo.IsValidMoveSTR(moves) Then GoUtils.MarkMove(board, moves)
@@ -457,9 +457,9 @@ Namespace resolvers
         ElseIf accessor.Has2Params Then
           Dim board As BoardInfo = accessor.prev.result.Obj
 
-          Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1))
+          Dim moves As String = ScriptUtils.UndoubleQuotes(accessor.param1)
           If Not String.IsNullOrEmpty(moves) Then moves = moves.Trim(","c)
-          Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param2))
+          Dim moveNoStr As String = ScriptUtils.UndoubleQuotes(accessor.param2)
           Dim moveNo As Integer = 0
           Dim movesCount = BoardInfo.GetMovesCount(moves)
           Integer.TryParse(moveNoStr, moveNo)
@@ -546,8 +546,8 @@ Namespace resolvers
         If accessor.IsNotFirst AndAlso accessor.prev.method = GoResolver.Id Then
           If accessor.Has2Params Then
             ' Both lists are upper-cased, so "d4" matches "D4".
-            Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1)).ToUpper()
-            Dim movesRef As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param2)).ToUpper()
+            Dim moves As String = ScriptUtils.UndoubleQuotes(accessor.param1).ToUpper()
+            Dim movesRef As String = ScriptUtils.UndoubleQuotes(accessor.param2).ToUpper()
             ' Empty entries from doubled or trailing commas are dropped.
             Dim movesA() As String = moves.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
             Dim movesRefA() As String = movesRef.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
@@ -646,7 +646,7 @@ Namespace resolvers
           ' and not the state captured earlier in the chain. A board with no stones gives "".
           board = GoUtils.RefreshGoBoard(board)
           Dim movesStr As String = If(board.AllMovesStr, String.Empty)
-          Dim moves As String = ScriptUtils.UndoubleQuotes(CStr(accessor.param1))
+          Dim moves As String = ScriptUtils.UndoubleQuotes(accessor.param1)
           If Not String.IsNullOrEmpty(moves) Then moves = moves.Trim(","c)
           Try
             If BoardInfo.IsValidMoveSTR(moves) Then

@@ -83,7 +83,7 @@ Namespace resolvers
                     ' reference and is the one read below.
                     currGoBoard = GoUtils.RefreshGoBoard(currGoBoard)
                     Dim rst As New Result
-                    rst.TypeId = "common.string"
+                    rst.TypeId = StringType.Id
                     Dim val As String = currGoBoard.BlackMovesStr
                     ' There are three outcomes. A valid string resolves as a quoted string. A
                     ' Nothing string resolves to a Nothing value. Any other string that
@@ -173,7 +173,7 @@ Namespace resolvers
             Public Overrides Function Execute(resolver As IElementResolver, scope As Scope, context As ElementContext, accessor As ElementAccessor) As Object
                 ' This acts only when a previous element exists and its result is typed "go.bot".
                 ' Otherwise nothing is set and the accessor stays unresolved.
-                If Not accessor.IsFirst AndAlso accessor.prev.result.TypeId = "go.bot" Then
+                If Not accessor.IsFirst AndAlso accessor.prev.result.TypeId = GoBotType.Id Then
                     If accessor.hasParam1 Then
                         Dim param1 = ScriptUtils.UndoubleQuotes(accessor.param1)
                         ' Text that is not a whole number leaves the accessor unresolved.
@@ -349,14 +349,14 @@ Namespace resolvers
             Public Overrides Function Execute(resolver As IElementResolver, scope As Scope, context As ElementContext, accessor As ElementAccessor) As Object
                 ' This always resolves. Without a preceding "go" element or a parameter, the
                 ' result is New Result(Nothing, False) rather than a boolean-typed result.
-                If Not accessor.IsFirst AndAlso accessor.prev.method = "go" Then
+                If Not accessor.IsFirst AndAlso accessor.prev.method = GoResolver.Id Then
                     If accessor.Has1Params Then
                         If accessor.param1 IsNot Nothing Then
                             ' The input is upper-cased before the check, so lower-case and
                             ' upper-case input are judged alike.
                             Dim param1 As String = (ScriptUtils.UndoubleQuotes(accessor.param1)).ToUpper
                             Dim res As New Result
-                            res.TypeId = "common.boolean"
+                            res.TypeId = BooleanType.Id
                             ' The value starts False, so an empty parameter gives a resolved False
                             ' rather than an unresolved accessor.
                             res.Val = False
@@ -1007,7 +1007,7 @@ Namespace resolvers
 
             Public Overrides Function Execute(resolver As IElementResolver, scope As Scope, context As ElementContext, accessor As ElementAccessor) As Object
                 If Not accessor.IsFirst Then
-                    If accessor.prev.method = "go" Then
+                    If accessor.prev.method = GoResolver.Id Then
                         If accessor.Has1Params AndAlso accessor.param1 IsNot Nothing Then
                             Dim param1 As String = (ScriptUtils.UndoubleQuotes(accessor.param1)).ToUpper
                             ' A parameter without a comma is never resolved, even if it holds one

@@ -34,8 +34,7 @@ Namespace utils
         ''' result is in the same coordinates as that rectangle.
         ''' </summary>
         Public Function BoardBoundingRectangle() As Rectangle
-            Dim rect As New Rectangle(ElementBoundingRectangle.X + BoardRectangle.Left, ElementBoundingRectangle.Y + BoardRectangle.Top, BoardRectangle.Width, BoardRectangle.Height)
-            Return rect
+            Return New Rectangle(ElementBoundingRectangle.X + BoardRectangle.Left, ElementBoundingRectangle.Y + BoardRectangle.Top, BoardRectangle.Width, BoardRectangle.Height)
         End Function
 
         Public Patterns As New List(Of BoardPattern)
@@ -483,8 +482,7 @@ Namespace utils
             s = Trim(s.ToUpper).Trim
             If IsValidMoveSTR(s) Then
                 If s.Contains(",") Then
-                    Dim ms = s.Split(",")
-                    Return ms.Length
+                    Return s.Split(",").Length
                 Else
                     Return 1
                 End If
@@ -884,13 +882,11 @@ Namespace utils
         End Function
 
         Public Function BoardPointInfoByStr(s As String) As BoardPointInfo
-            Dim n As Integer = Str2MoveIndex(s)
-            Return Me.BoardPointInfos(n)
+            Return Me.BoardPointInfos(Str2MoveIndex(s))
         End Function
 
         Public Function BoardPointInfoByStr(ByVal sX As String, ByVal sY As String) As BoardPointInfo
-            Dim n As Integer = Str2MoveIndex(sX, sY)
-            Return Me.BoardPointInfos(n)
+            Return Me.BoardPointInfos(Str2MoveIndex(sX, sY))
         End Function
 
         Public Function BoardPointInfoByIndex(ByVal i As Integer) As BoardPointInfo

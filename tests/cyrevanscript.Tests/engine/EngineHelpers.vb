@@ -108,7 +108,7 @@ Public Class StringSizeTestResolver
     End Sub
     Public Overrides ReadOnly Property Name As String = "Size"
     Public Overrides ReadOnly Property TypeId As String = "test.stringsize"
-    Public Overrides ReadOnly Property SubjectTypeIds As String = "common.boolean, " & StringType.Id
+    Public Overrides ReadOnly Property SubjectTypeIds As String = BooleanType.Id & ", " & StringType.Id
     Public Overrides ReadOnly Property ResultTypeIds As String = IntegerType.Id
 
     Private Class SizeAction
