@@ -17,7 +17,7 @@ namespace cyrevan.UIAStudio
     class BotScriptMonitor : IScriptLog
     {
 
-        #region IScriptLogEx Members
+        #region IScriptLog Members
 
         /// <summary>
         /// The initial level is the 0x1FFF bit mask cast to the enum; the setter may narrow it.
@@ -94,7 +94,7 @@ namespace cyrevan.UIAStudio
         public event WorkflowItemEventHandler EnterWorkflowItem;
         public event WorkflowItemEventHandler ExitWorkflowItem;
 
-        #region IScriptLogEx Members
+        #region IScriptLog Members
 
         public void Debug(int instanceId, long tick, int iLineIndex, int iFileIndex, int iFileLineNumber, string sCategory, string sMessage)
         {

@@ -696,7 +696,7 @@ namespace cyrevan.UIAStudio.Bot
                     mWorkflowItemTop += (mWorkflowItemVerticalDistance);
                 }
                 FlowItem flowItemLast = null;
-                WorkflowItem wfi1stLast = null;
+                WorkflowItem wfiLast = null;
                 FlowItem flowItemDecision = null;
                 WorkflowItem wfiDecision = null;
                 string sKey;
@@ -769,14 +769,14 @@ namespace cyrevan.UIAStudio.Bot
                     }
                     //do not add workflow_item_type_decision_true/workflow_item_type_decision_false/workflow_item_type_decision_yes/workflow_item_type_decision_no
                     else if (flowItemLast != null
-                        && !wfi1stLast.type.Equals(workflow_item_type_decision_true)
-                        && !wfi1stLast.type.Equals(workflow_item_type_decision_yes)
-                        && !wfi1stLast.type.Equals(workflow_item_type_decision_false)
-                        && !wfi1stLast.type.Equals(workflow_item_type_decision_no)
-                        && (wfi1stLast.type.Equals(workflow_item_type_start) || wfi1stLast.type.Equals(workflow_item_type_process) || wfi.type.Equals(workflow_item_type_end))
+                        && !wfiLast.type.Equals(workflow_item_type_decision_true)
+                        && !wfiLast.type.Equals(workflow_item_type_decision_yes)
+                        && !wfiLast.type.Equals(workflow_item_type_decision_false)
+                        && !wfiLast.type.Equals(workflow_item_type_decision_no)
+                        && (wfiLast.type.Equals(workflow_item_type_start) || wfiLast.type.Equals(workflow_item_type_process) || wfi.type.Equals(workflow_item_type_end))
                         )
                     {
-                        sKey = wfi1stLast.type + "." + wfi1stLast.name + "@Bottom" + "," + wfi.type + "." + wfi.name + "@Top";
+                        sKey = wfiLast.type + "." + wfiLast.name + "@Bottom" + "," + wfi.type + "." + wfi.name + "@Top";
 
                         if (!mAllWorkflowConnections.ContainsKey(sKey))
                         {
@@ -787,7 +787,7 @@ namespace cyrevan.UIAStudio.Bot
                     }
 
                     flowItemLast = flowItem;
-                    wfi1stLast = wfi;
+                    wfiLast = wfi;
 
                     // The decision is remembered so that the branch items right after it can
                     // attach to it.
@@ -1372,10 +1372,10 @@ namespace cyrevan.UIAStudio.Bot
                                 if (sLine.StartsWith(sDirectiveWorkflowStart))
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_start);
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowStart.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowStart.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1398,10 +1398,10 @@ namespace cyrevan.UIAStudio.Bot
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_process);
 
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowProcess.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowProcess.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1420,10 +1420,10 @@ namespace cyrevan.UIAStudio.Bot
                                     // Branch items get no size or animation. They are never drawn;
                                     // they only name the target of a decision's outgoing line.
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_decision_true);
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionTrue.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionTrue.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1435,10 +1435,10 @@ namespace cyrevan.UIAStudio.Bot
                                 else if (sLine.StartsWith(sDirectiveWorkflowDecisionYes))
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_decision_yes);
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionYes.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionYes.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1449,10 +1449,10 @@ namespace cyrevan.UIAStudio.Bot
                                 else if (sLine.StartsWith(sDirectiveWorkflowDecisionFalse))
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_decision_false);
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionFalse.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionFalse.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1463,10 +1463,10 @@ namespace cyrevan.UIAStudio.Bot
                                 else if (sLine.StartsWith(sDirectiveWorkflowDecisionNo))
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_decision_no);
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionNo.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecisionNo.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1477,10 +1477,10 @@ namespace cyrevan.UIAStudio.Bot
                                 else if (sLine.StartsWith(sDirectiveWorkflowDecision))
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_decision);
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecision.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowDecision.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1496,10 +1496,10 @@ namespace cyrevan.UIAStudio.Bot
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_loop);
 
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowLoop.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowLoop.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1515,10 +1515,10 @@ namespace cyrevan.UIAStudio.Bot
                                 {
                                     WorkflowItem wfi = new WorkflowItem(workflow_item_type_end);
 
-                                    string sLogo = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowEnd.Length).Trim();
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    string sDirectiveValue = sScriptFileLinesOriginal[iLine].Trim().Substring(sDirectiveWorkflowEnd.Length).Trim();
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
-                                        wfi.name = sLogo;
+                                        wfi.name = sDirectiveValue;
                                     }
                                     else
                                     {
@@ -1577,17 +1577,17 @@ namespace cyrevan.UIAStudio.Bot
                                 else if (sLine.StartsWith(sDirectiveDashboardButton))
                                 {
                                     string sOriginalLine = sScriptFileLinesOriginal[iLine].Trim();
-                                    string sLogo = string.Empty;
+                                    string sDirectiveValue = string.Empty;
                                     if (sOriginalLine.Length > sDirectiveDashboardButton.Length)
                                     {
-                                        sLogo = sOriginalLine.Substring(sDirectiveDashboardButton.Length).Trim();
+                                        sDirectiveValue = sOriginalLine.Substring(sDirectiveDashboardButton.Length).Trim();
                                     }
-                                    if (!string.IsNullOrEmpty(sLogo))
+                                    if (!string.IsNullOrEmpty(sDirectiveValue))
                                     {
                                         // ScriptSplit2 is used here instead of a plain Split. The
                                         // name and command may hold commas inside script quoting
                                         // or braces, such as "name={New Start}".
-                                        string[] args = cyrevan.script.common.ScriptUtils.ScriptSplit2(sLogo, ",");
+                                        string[] args = cyrevan.script.common.ScriptUtils.ScriptSplit2(sDirectiveValue, ",");
                                         if (args.Length > 0)
                                         {
                                             DashboardItem dbi = new DashboardItem();
@@ -1747,10 +1747,10 @@ namespace cyrevan.UIAStudio.Bot
                                     string sOriginalLine = sScriptFileLinesOriginal[iLine].Trim();
                                     if (sOriginalLine.Length > sDirectiveDashboardTabStart.Length)
                                     {
-                                        string sLogo = sOriginalLine.Substring(sDirectiveDashboardTabStart.Length).Trim();
-                                        if (!string.IsNullOrEmpty(sLogo))
+                                        string sDirectiveValue = sOriginalLine.Substring(sDirectiveDashboardTabStart.Length).Trim();
+                                        if (!string.IsNullOrEmpty(sDirectiveValue))
                                         {
-                                            dbi.name = sLogo;
+                                            dbi.name = sDirectiveValue;
                                         }
                                     }
                                     mDashboardItems.Add(dbi);
@@ -1788,10 +1788,10 @@ namespace cyrevan.UIAStudio.Bot
                                                     string sOriginalLine2 = sScriptFileLinesOriginal[tabitemBegin].Trim();
                                                     if (sOriginalLine2.Length > sDirectiveDashboardTabItemStart.Length)
                                                     {
-                                                        string sLogo = sOriginalLine2.Substring(sDirectiveDashboardTabItemStart.Length).Trim();
-                                                        if (!string.IsNullOrEmpty(sLogo))
+                                                        string sDirectiveValue = sOriginalLine2.Substring(sDirectiveDashboardTabItemStart.Length).Trim();
+                                                        if (!string.IsNullOrEmpty(sDirectiveValue))
                                                         {
-                                                            string[] args = sLogo.Split(new char[] { ',' });
+                                                            string[] args = sDirectiveValue.Split(new char[] { ',' });
                                                                 dbitem.name = args[0];
                                                                 if (args.Length > 1) dbitem.tooltip = args[1];
                                                         }
@@ -1827,14 +1827,14 @@ namespace cyrevan.UIAStudio.Bot
                                                             }
                                                             else
                                                             {
-                                                                string sLogo = string.Empty;
+                                                                string sDirectiveValue = string.Empty;
                                                                 if (sBaseLine.Length > sDirectiveDashboardButton.Length)
                                                                 {
-                                                                    sLogo = sBaseLine.Substring(sDirectiveDashboardButton.Length).Trim();
+                                                                    sDirectiveValue = sBaseLine.Substring(sDirectiveDashboardButton.Length).Trim();
                                                                 }
-                                                                if (!string.IsNullOrEmpty(sLogo))
+                                                                if (!string.IsNullOrEmpty(sDirectiveValue))
                                                                 {
-                                                                    string[] args = cyrevan.script.common.ScriptUtils.ScriptSplit2(sLogo, ",");
+                                                                    string[] args = cyrevan.script.common.ScriptUtils.ScriptSplit2(sDirectiveValue, ",");
                                                                     // Inside a tab item, a button needs at least a name
                                                                     // and a command. Top-level buttons accept a name
                                                                     // alone and reuse it as the command.

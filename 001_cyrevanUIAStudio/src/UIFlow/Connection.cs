@@ -121,28 +121,28 @@ namespace cyrevan.UIAStudio.UIFlow
         /// </summary>
         private void UpdatePathGeometry()
         {
-            ConnectorOrientation so = source.Orientation, ko = sink.Orientation;
+            ConnectorOrientation sourceOrientation = source.Orientation, sinkOrientation = sink.Orientation;
             Point start = source.Position, end = sink.Position;
-            Point s1 = start + Outward(so) * Stub, e1 = end + Outward(ko) * Stub;
+            Point s1 = start + Outward(sourceOrientation) * Stub, e1 = end + Outward(sinkOrientation) * Stub;
             List<Point> points = new List<Point> { s1 };
-            if (so == ko)
+            if (sourceOrientation == sinkOrientation)
             {
-                if (IsHorizontal(so))
+                if (IsHorizontal(sourceOrientation))
                 {
-                    double x = so == ConnectorOrientation.Right ? Math.Max(s1.X, e1.X) : Math.Min(s1.X, e1.X);
+                    double x = sourceOrientation == ConnectorOrientation.Right ? Math.Max(s1.X, e1.X) : Math.Min(s1.X, e1.X);
                     points.Add(new Point(x, s1.Y));
                     points.Add(new Point(x, e1.Y));
                 }
                 else
                 {
-                    double y = so == ConnectorOrientation.Bottom ? Math.Max(s1.Y, e1.Y) : Math.Min(s1.Y, e1.Y);
+                    double y = sourceOrientation == ConnectorOrientation.Bottom ? Math.Max(s1.Y, e1.Y) : Math.Min(s1.Y, e1.Y);
                     points.Add(new Point(s1.X, y));
                     points.Add(new Point(e1.X, y));
                 }
             }
-            else if (IsHorizontal(so) == IsHorizontal(ko))
+            else if (IsHorizontal(sourceOrientation) == IsHorizontal(sinkOrientation))
             {
-                if (IsHorizontal(so))
+                if (IsHorizontal(sourceOrientation))
                 {
                     double x = (s1.X + e1.X) / 2;
                     points.Add(new Point(x, s1.Y));
@@ -157,7 +157,7 @@ namespace cyrevan.UIAStudio.UIFlow
             }
             else
             {
-                points.Add(IsHorizontal(so) ? new Point(e1.X, s1.Y) : new Point(s1.X, e1.Y));
+                points.Add(IsHorizontal(sourceOrientation) ? new Point(e1.X, s1.Y) : new Point(s1.X, e1.Y));
             }
             points.Add(e1);
             points.Add(end);
@@ -167,11 +167,11 @@ namespace cyrevan.UIAStudio.UIFlow
             SetValue(PathGeometryProperty, geometry);
 
             GeometryGroup arrows = new GeometryGroup();
-            arrows.Children.Add(EndSymbol(sourceArrowSymbol, start, -Outward(so)));
-            arrows.Children.Add(EndSymbol(sinkArrowSymbol, end, -Outward(ko)));
+            arrows.Children.Add(EndSymbol(sourceArrowSymbol, start, -Outward(sourceOrientation)));
+            arrows.Children.Add(EndSymbol(sinkArrowSymbol, end, -Outward(sinkOrientation)));
             SetValue(ArrowGeometryProperty, arrows);
 
-            SetValue(LabelPositionProperty, s1 + (IsHorizontal(so) ? new Vector(0, -14) : new Vector(3, -12)));
+            SetValue(LabelPositionProperty, s1 + (IsHorizontal(sourceOrientation) ? new Vector(0, -14) : new Vector(3, -12)));
             InvalidateMeasure();
         }
 

@@ -79,7 +79,7 @@ namespace cyrevan.UIAStudio.UIFlow
 
         }
 
-        #region IScriptLogEx Members
+        #region IScriptLog Members
 
         public void Debug(int instanceId, long tick, int iLineIndex, int iFileIndex, int iFileLineNumber, string sCategory, string sMessage)
         {
