@@ -159,8 +159,7 @@ namespace cyrevan.UIAStudio
                             // Every available locale is tried, so a directive written in any
                             // supported language is recognised. If two locales share a prefix, the
                             // same line is handled once per matching locale.
-                            string[] availableLocales = ResolverFactory.AvailableLocales();
-                            foreach (string l in availableLocales)
+                            foreach (string l in ResolverFactory.AvailableLocales())
                             {
                                 if (directive.StartsWith(WPFResourceService.GetLocaleString(l, "directive.workflow")))
                                 {

@@ -881,9 +881,8 @@ namespace cyrevan.UIAStudio.Bot
         {
             base.OnSourceInitialized(e);
             //注册客户端消息处理程序WndProc
-            System.Windows.Interop.HwndSourceHook hook1 = new System.Windows.Interop.HwndSourceHook(WndProc);
             System.Windows.Interop.HwndSource source = System.Windows.Interop.HwndSource.FromHwnd(((System.Windows.Forms.IWin32Window)this).Handle);
-            source.AddHook(hook1);
+            source.AddHook(new System.Windows.Interop.HwndSourceHook(WndProc));
             doSetupUI();
         }
 
@@ -2740,8 +2739,7 @@ namespace cyrevan.UIAStudio.Bot
         }
         private void RestoreBotDockState()
         {
-            BotDockState bds = RetrieveBotDockState();
-            _doDock(bds);
+            _doDock(RetrieveBotDockState());
         }
         private void _doDock(BotDockState bds)
         {

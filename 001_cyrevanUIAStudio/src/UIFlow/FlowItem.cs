@@ -494,7 +494,7 @@ namespace cyrevan.UIAStudio.UIFlow
         /// </summary>
         public static readonly DependencyProperty IsDragConnectionOverProperty =
             DependencyProperty.Register("IsDragConnectionOver", typeof(bool), typeof(FlowItem),
-                new FrameworkPropertyMetadata((bool)false));
+                new FrameworkPropertyMetadata(false));
 
         /// <summary>
         /// Gets or sets the IsDragConnectionOver property.  This dependency property 
