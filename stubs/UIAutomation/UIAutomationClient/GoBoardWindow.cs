@@ -11,8 +11,8 @@ namespace System.Windows.Automation
     {
         internal const string WindowClassName = "GoBoardStandIn";
         internal const int ScreenX = 100, ScreenY = 100;   // the client area's top-left on the screen
-        internal const int Lines = 19, Margin0 = 24, Spacing = 24, StoneSize = 21;
-        internal const int BoardSize = 2 * Margin0 + (Lines - 1) * Spacing;   // 480
+        internal const int Lines = 19, BoardMargin = 24, Spacing = 24, StoneSize = 21;
+        internal const int BoardSize = 2 * BoardMargin + (Lines - 1) * Spacing;   // 480
 
         private static readonly object Gate = new object();
         private static GoBoardWindow running;
@@ -92,8 +92,8 @@ namespace System.Windows.Automation
         {
             base.OnMouseDown(e);
             if (e.Button != MouseButtons.Left) return;
-            int col = (int)Math.Round((e.X - Margin0) / (double)Spacing);
-            int row = (int)Math.Round((e.Y - Margin0) / (double)Spacing);
+            int col = (int)Math.Round((e.X - BoardMargin) / (double)Spacing);
+            int row = (int)Math.Round((e.Y - BoardMargin) / (double)Spacing);
             if (col < 0 || col >= Lines || row < 0 || row >= Lines || stones[row * Lines + col] != 0) return;
             last = row * Lines + col;
             stones[last] = moves % 2 == 0 ? 1 : 2;
@@ -115,8 +115,8 @@ namespace System.Windows.Automation
             {
                 for (int i = 0; i < Lines; i++)
                 {
-                    g.FillRectangle(ink, Margin0 + i * Spacing, Margin0, 1, span + 1);
-                    g.FillRectangle(ink, Margin0, Margin0 + i * Spacing, span + 1, 1);
+                    g.FillRectangle(ink, BoardMargin + i * Spacing, BoardMargin, 1, span + 1);
+                    g.FillRectangle(ink, BoardMargin, BoardMargin + i * Spacing, span + 1, 1);
                 }
                 foreach (int row in new[] { 3, 9, 15 })
                     foreach (int col in new[] { 3, 9, 15 })
@@ -136,7 +136,7 @@ namespace System.Windows.Automation
         /// <summary>The square of an odd size centred on the pixel of intersection (col, row).</summary>
         private static Rectangle Disc(int col, int row, int size)
         {
-            return new Rectangle(Margin0 + col * Spacing - size / 2, Margin0 + row * Spacing - size / 2, size, size);
+            return new Rectangle(BoardMargin + col * Spacing - size / 2, BoardMargin + row * Spacing - size / 2, size, size);
         }
     }
 }
